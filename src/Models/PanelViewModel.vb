@@ -106,12 +106,12 @@ Public Class PanelViewModel
             For i = 0 To Me.Boutons.Count - 1
                 Dim bouton = Me.Boutons(i)
                 ' Only the file name of each sound is stored, giving for example
-                ' sounds\Morning\intro.mp3. No file is copied, so the sound must already sit there
+                ' Sounds\Morning\intro.mp3. No file is copied, so the sound must already sit there
                 ' under the startup folder for loading to find it.
                 data.Boutons.Add(New ButtonData With {
                     .Index = i + 1,
                     .Nom = If(String.IsNullOrEmpty(bouton.SoundPath), "", Path.GetFileName(bouton.SoundPath)),
-                    .CheminRelatif = If(String.IsNullOrEmpty(bouton.SoundPath), "", Path.Combine("sounds", dossierParent, Path.GetFileName(bouton.SoundPath))),
+                    .CheminRelatif = If(String.IsNullOrEmpty(bouton.SoundPath), "", Path.Combine("Sounds", dossierParent, Path.GetFileName(bouton.SoundPath))),
                     .VolumeDb = bouton.VolumeDb,
                     .Auto = bouton.AutoChain,
                     .IsLooping = bouton.IsLooping,
@@ -175,7 +175,7 @@ Public Class PanelViewModel
                             soundPath = Path.Combine(Application.StartupPath, boutonData.CheminRelatif)
                         Else
                             ' Fallback: reconstruire le chemin
-                            soundPath = Path.Combine(Application.StartupPath, "sounds", dossierName, boutonData.Nom)
+                            soundPath = Path.Combine(Application.StartupPath, "Sounds", dossierName, boutonData.Nom)
                         End If
 
                         If File.Exists(soundPath) Then

@@ -3,7 +3,7 @@ Imports System.Linq
 
 Namespace Services
 ''' <summary>
-''' This class manages a "sounds" folder under basePath, which defaults to the startup folder.
+''' This class manages a "Sounds" folder under basePath, which defaults to the startup folder.
 ''' Copying into it is delegated to PresetManager.
 ''' </summary>
 Public Class FileService
@@ -13,7 +13,7 @@ Public Class FileService
 
     Public Sub New(Optional basePath As String = Nothing, Optional presetMgr As PresetManager = Nothing)
         If String.IsNullOrEmpty(basePath) Then basePath = Application.StartupPath
-        soundsDirectory = Path.Combine(basePath, "sounds")
+        soundsDirectory = Path.Combine(basePath, "Sounds")
         presetManager = If(presetMgr, New PresetManager())
         EnsureSoundsDirectoryExists()
     End Sub
