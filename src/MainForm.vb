@@ -766,6 +766,7 @@ Public Class MainForm
                 ' STABILITÉ: Arrête tous les sons avant de charger le nouveau Preset
                 audioPlayer.StopAll()
 
+                _isLoading = True
                 If panelModel.LoadFromFile(openDialog.FileName) Then
                     presets.SetCurrentPresetFromFileName(openDialog.FileName)
                     UpdateMixerHeader()
@@ -775,6 +776,7 @@ Public Class MainForm
                 Else
                     MessageBox.Show("Erreur lors du chargement", "Erreur", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
+                _isLoading = False
             End If
         End Using
     End Sub
