@@ -66,9 +66,9 @@ Public Class MainForm
 
         InitializeComponent()
         SetupUI()
-        LoadSettings()
         CreateJingleButtons()
         CreateMixerTable()
+        LoadSettings()
 
         AddHandler audioPlayer.LevelChanged, AddressOf AudioService_LevelChanged
         AddHandler audioPlayer.MasterLevelChanged, AddressOf AudioService_MasterLevelChanged
