@@ -1144,7 +1144,8 @@ Public Class MainForm
         ' Ajout du label par défaut s'il n'y a aucun son
         If activeBadges.Count = 0 AndAlso activeBadgesPanel.Tag Is Nothing Then
             Dim lblNoSound As New Label() With {
-            .Text = "AUCUN SON EN DIFFUSION" & vbCrLf & "Jingle Machine v1.4.0",
+            .Name = "lblNoSound",
+            .Text = localizer.Translate("LBL_NO_SOUND") & vbCrLf & "Jingle Machine v1.5.0",
             .ForeColor = Color.FromArgb(100, 120, 100),
             .Font = New Font("Segoe UI", 11, FontStyle.Bold),
             .Size = New Size(activeBadgesPanel.Width - 10, 75),
