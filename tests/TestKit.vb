@@ -22,6 +22,8 @@ Public MustInherit Class FormTest
             If Directory.Exists(Path.Combine(Root, folder)) Then Directory.Delete(Path.Combine(Root, folder), True)
         Next
         File.Delete(Path.Combine(Root, "settings.ini"))
+        ' Mono's file dialogs reopen the folder they last showed, and hang when it is gone.
+        File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".mono", "mwf_config"))
         Directory.CreateDirectory(Path.Combine(Root, "Input"))
         Services.LocalizationService.Instance.CurrentLanguage = "Français"
     End Sub
