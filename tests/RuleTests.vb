@@ -119,6 +119,9 @@ Public Class RuleTests
         Assert.Equal(Path.Combine(Root, "Sounds", "Live", "b.wav"), panel.Boutons(2).SoundPath)
         Assert.Equal(-9, panel.Boutons(2).VolumeDb)
         Assert.Equal(1, panel.CountAssignedButtons())
+        File.WriteAllText(json, "not json")
+        Assert.False(panel.LoadFromFile(json))
+        Assert.True(panel.Boutons(2).HasSound)
         File.WriteAllText(json, "null")
         Assert.False(panel.LoadFromFile(json))
     End Sub

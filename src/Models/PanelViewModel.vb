@@ -138,13 +138,14 @@ Public Class PanelViewModel
     ' === CHARGEMENT ===
     Public Function LoadFromFile(ByVal filePath As String) As Boolean
         Try
-            ' Remettre tous les boutons à zéro D'ABORD
-            ResetAll()
-
             Dim json = File.ReadAllText(filePath)
             ' A file containing "null", or one without Boutons, leads to a NullReferenceException
             ' that is caught below and returns False.
             Dim data = JsonConvert.DeserializeObject(Of PanelData)(json)
+
+            ' Remettre tous les boutons à zéro une fois le fichier lu et analysé: un fichier
+            ' illisible laisse les boutons tels quels
+            ResetAll()
 
             ' Charger les propriétés du panel
             Me.Titre = data.Titre
