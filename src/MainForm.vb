@@ -552,7 +552,7 @@ Public Class MainForm
         If Not viewModel.HasSound Then
             Using fileDialog As New OpenFileDialog()
                 fileDialog.Filter = "Audio Files|*.mp3;*.wav;*.ogg|All Files|*.*"
-                fileDialog.Title = "Sélectionner un jingle"
+                fileDialog.Title = localizer.Translate("DLG_PICK_JINGLE")
 
                 If fileDialog.ShowDialog() = DialogResult.OK Then
                     AssignSoundToButton(viewModel, fileDialog.FileName)
@@ -640,7 +640,7 @@ Public Class MainForm
     Private Sub ShowSoundSelectionDialog(viewModel As JingleButtonViewModel)
         Using fileDialog As New OpenFileDialog()
             fileDialog.Filter = "Audio Files|*.mp3;*.wav;*.ogg|All Files|*.*"
-            fileDialog.Title = "Sélectionner un jingle"
+            fileDialog.Title = localizer.Translate("DLG_PICK_JINGLE")
 
             If fileDialog.ShowDialog() = DialogResult.OK Then
                 AssignSoundToButton(viewModel, fileDialog.FileName)
@@ -652,7 +652,7 @@ Public Class MainForm
     Private Sub RemoveSound(viewModel As JingleButtonViewModel)
 
         Dim result = MessageBox.Show(
-        $"Retirer le son '{viewModel.SoundName}' du PAD {viewModel.Number} ?",
+        String.Format(localizer.Translate("MSG_CONFIRM_REMOVE"), viewModel.SoundName, viewModel.Number),
         "Confirmation",
         MessageBoxButtons.YesNo,
         MessageBoxIcon.Question)
@@ -724,7 +724,7 @@ Public Class MainForm
             If FileService.IsAudioFile(files(0)) Then
                 AssignSoundToButton(viewModel, files(0))
             Else
-                MessageBox.Show("Format non supporté. Utilisez MP3, WAV ou OGG.", "Format invalide", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                MessageBox.Show(localizer.Translate("MSG_INVALID_FORMAT"), "Format invalide", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
         End If
     End Sub
@@ -732,7 +732,7 @@ Public Class MainForm
     Private Sub BtnSave_Click(sender As Object, e As EventArgs)
         Using saveDialog As New SaveFileDialog()
             saveDialog.Filter = "Panel JSON|*.json"
-            saveDialog.Title = "Sauvegarder le panel"
+            saveDialog.Title = localizer.Translate("DLG_SAVE_PANEL")
             saveDialog.InitialDirectory = IO.Path.Combine(Application.StartupPath, "Presets")
 
             If saveDialog.ShowDialog() = DialogResult.OK Then

@@ -189,9 +189,17 @@ Public Class RuleTests
         Dim notes = Path.Combine(Root, "Input", "notes.txt")
         File.WriteAllText(notes, "text")
         Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {notes}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
+        Field(Of ComboBox)(form, "cmbLanguage").SelectedItem = "English"
+        Dim warning As String = Nothing
+        ' Mono's message box keeps the text it draws in its msgbox_text field.
+        Dim readAndClose = New Action(Of Form)(Sub(box)
+                                                   warning = Field(Of String)(box, "msgbox_text")
+                                                   AllControls(box).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                                               End Sub)
 
-        Answering(Sub() CallPrivate(form, "JingleButton_DragDrop", pad.Button, drop), "OK")
+        Answering(Sub() CallPrivate(form, "JingleButton_DragDrop", pad.Button, drop), readAndClose)
 
+        Assert.Equal("Format not supported. Use MP3, WAV or OGG.", warning)
         Assert.False(pad.HasSound)
         Assert.Empty(Directory.GetFiles(Path.Combine(Root, "Sounds", "Jingle Machine")))
     End Sub
