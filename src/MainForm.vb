@@ -667,11 +667,14 @@ Public Class MainForm
                 Dim padBtn As PadButton = CType(viewModel.Button, PadButton)
                 padBtn.TitleText = "PAD " & viewModel.Number.ToString()
                 padBtn.TimeText = "00:00"
+                padBtn.IsRepeatEnabled = False
+                padBtn.IsFadeOutEnabled = False
                 padBtn.Invalidate()
             Else
                 viewModel.Button.Text = "PAD " & viewModel.Number.ToString()
             End If
             viewModel.Button.Font = FontService.CreateAgencyFont(12, FontStyle.Regular)
+            viewModel.Button.HasSound = False
             viewModel.ContainerPanel.BackColor = ABLETON_BG
 
             If viewModel.VolumeTrackBar IsNot Nothing AndAlso TypeOf viewModel.VolumeTrackBar Is MixerFader Then
@@ -1056,6 +1059,8 @@ Public Class MainForm
                         padBtn.TitleText = viewModel.SoundName
                         padBtn.Font = FontService.CreateAgencyFont(14, FontStyle.Bold)
                         padBtn.HasSound = True
+                        padBtn.IsRepeatEnabled = viewModel.IsRepeatEnabled
+                        padBtn.IsFadeOutEnabled = viewModel.IsFadeOutEnabled
                         viewModel.ContainerPanel.BackColor = ABLETON_DARK
 
                         ' Duration is read only while it is still zero. A file that cannot be read
@@ -1103,6 +1108,7 @@ Public Class MainForm
                 End If
             End If
         Next
+        UpdateMixerTitles()
     End Sub
 
     Private Sub UpdateLCDDisplay()

@@ -101,7 +101,7 @@ Public Class JobTests
         Answering(Sub() pad.Button.ContextMenuStrip.Items(2).PerformClick(), "Yes")
 
         Assert.False(Directory.Exists(Path.Combine(Root, "Sounds", "Jingle Machine")))
-        Assert.False(pad.HasSound)
+        Assert.False(pad.HasSound OrElse pad.Button.HasSound)
         Assert.Equal("PAD 1", CType(pad.Button, PadButton).TitleText)
         Assert.Equal(0, fader.Value)
         Assert.DoesNotContain("intro.wav", PresetJson("Jingle Machine"))
@@ -168,7 +168,7 @@ Public Class JobTests
         Dim panel = Pads(form)
         Assert.False(panel(0).HasSound)
         Assert.Equal("b", CType(panel(1).Button, PadButton).TitleText)
-        Assert.True(panel(1).IsRepeatEnabled)
+        Assert.True(panel(1).IsRepeatEnabled AndAlso CType(panel(1).Button, PadButton).IsRepeatEnabled)
         Assert.Equal(-12, Field(Of List(Of MixerFader))(form, "mixerTrackBars")(1).Value)
         Assert.Equal(-6, Field(Of Panel)(form, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value)
         Assert.Contains("[Live]", form.Text)
@@ -178,7 +178,7 @@ Public Class JobTests
     Public Sub Job9_ChangesAreAutosavedAndRestoredAtTheNextStart()
         Dim first = StartForm()
         Assign(first, Pads(first)(0), WriteWav("intro.wav", 0.2))
-        Field(Of List(Of MixerFader))(first, "mixerTrackBars")(0).Value = -10
+        Field(Of Panel)(first, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value = -10
         Pads(first)(0).IsFadeOutEnabled = True
         Assert.Equal("💾", Field(Of Label)(first, "lblSaveIndicator").Text)
         first.Close()
@@ -187,8 +187,9 @@ Public Class JobTests
 
         Dim pad = Pads(second)(0)
         Assert.Equal("intro", CType(pad.Button, PadButton).TitleText)
-        Assert.True(pad.IsFadeOutEnabled)
-        Assert.Equal(-10, Field(Of List(Of MixerFader))(second, "mixerTrackBars")(0).Value)
+        Assert.True(pad.IsFadeOutEnabled AndAlso CType(pad.Button, PadButton).IsFadeOutEnabled)
+        Assert.Equal("intro", Field(Of List(Of Label))(second, "mixerTitleLabels")(0).Text)
+        Assert.Equal(-10, Field(Of Panel)(second, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value)
         Assert.Contains("[Jingle Machine]", second.Text)
     End Sub
 
