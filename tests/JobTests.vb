@@ -115,18 +115,17 @@ Public Class JobTests
         pad.Button.PerformClick()
         Dim reader = Field(Of Dictionary(Of Integer, NAudio.Wave.AudioFileReader))(Field(Of Object)(form, "audioPlayer"), "audioReaders")(1)
         Dim fader = Field(Of List(Of MixerFader))(form, "mixerTrackBars")(0)
-        Dim masterFader = Field(Of Panel)(form, "masterPanel").Controls.OfType(Of MixerFader)().Single()
         Dim tips = Field(Of ToolTip)(form, "faderToolTip")
 
         fader.Value = -6
         Assert.Equal(0.501, reader.Volume, 3)
         Assert.Equal("-6 dB", tips.GetToolTip(fader))
-        masterFader.Value = -10
+        MasterFader(form).Value = -10
         Assert.Equal(-16, pad.EffectiveVolume)
         Assert.Equal(0.158, reader.Volume, 3)
-        masterFader.Value = -60
+        MasterFader(form).Value = -60
         Assert.Equal(0, reader.Volume)
-        Assert.Equal("Master: MUTE", tips.GetToolTip(masterFader))
+        Assert.Equal("Master: MUTE", tips.GetToolTip(MasterFader(form)))
 
         Dim saved = JsonConvert.DeserializeObject(Of PanelData)(PresetJson("Jingle Machine"))
         Assert.Equal(-6, saved.Boutons(0).VolumeDb)
@@ -170,7 +169,7 @@ Public Class JobTests
         Assert.Equal("b", CType(panel(1).Button, PadButton).TitleText)
         Assert.True(panel(1).IsRepeatEnabled AndAlso CType(panel(1).Button, PadButton).IsRepeatEnabled)
         Assert.Equal(-12, Field(Of List(Of MixerFader))(form, "mixerTrackBars")(1).Value)
-        Assert.Equal(-6, Field(Of Panel)(form, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value)
+        Assert.Equal(-6, MasterFader(form).Value)
         Assert.Contains("[Live]", form.Text)
     End Sub
 
@@ -178,7 +177,7 @@ Public Class JobTests
     Public Sub Job9_ChangesAreAutosavedAndRestoredAtTheNextStart()
         Dim first = StartForm()
         Assign(first, Pads(first)(0), WriteWav("intro.wav", 0.2))
-        Field(Of Panel)(first, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value = -10
+        MasterFader(first).Value = -10
         Pads(first)(0).IsFadeOutEnabled = True
         Assert.Equal("💾", Field(Of Label)(first, "lblSaveIndicator").Text)
         first.Close()
@@ -189,7 +188,7 @@ Public Class JobTests
         Assert.Equal("intro", CType(pad.Button, PadButton).TitleText)
         Assert.True(pad.IsFadeOutEnabled AndAlso CType(pad.Button, PadButton).IsFadeOutEnabled)
         Assert.Equal("intro", Field(Of List(Of Label))(second, "mixerTitleLabels")(0).Text)
-        Assert.Equal(-10, Field(Of Panel)(second, "masterPanel").Controls.OfType(Of MixerFader)().Single().Value)
+        Assert.Equal(-10, MasterFader(second).Value)
         Assert.Contains("[Jingle Machine]", second.Text)
     End Sub
 

@@ -62,6 +62,10 @@ Public MustInherit Class FormTest
         Return Field(Of PanelViewModel)(form, "panelModel").Boutons
     End Function
 
+    Protected Shared Function MasterFader(form As MainForm) As Controls.MixerFader
+        Return Field(Of Panel)(form, "masterPanel").Controls.OfType(Of Controls.MixerFader)().Single()
+    End Function
+
     ''' <summary>What the pad's click handler calls once its file dialog has returned.</summary>
     Protected Shared Sub Assign(form As MainForm, pad As JingleButtonViewModel, file As String)
         CallPrivate(form, "AssignSoundToButton", pad, file)
