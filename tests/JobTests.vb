@@ -97,6 +97,7 @@ Public Class JobTests
         Assign(form, pad, WriteWav("intro.wav", 0.2))
         Dim fader = Field(Of List(Of MixerFader))(form, "mixerTrackBars")(0)
         fader.Value = -12
+        MasterFader(form).Value = -40
 
         Answering(Sub() pad.Button.ContextMenuStrip.Items(2).PerformClick(), "Yes")
 
@@ -105,6 +106,8 @@ Public Class JobTests
         Assert.Equal("PAD 1", CType(pad.Button, PadButton).TitleText)
         Assert.Equal(0, fader.Value)
         Assert.DoesNotContain("intro.wav", PresetJson("Jingle Machine"))
+        Assign(form, pad, WriteWav("next.wav", 0.2))
+        Assert.Equal(-40, pad.EffectiveVolume)
     End Sub
 
     <Fact>
@@ -156,6 +159,7 @@ Public Class JobTests
         Dim live As New PanelData With {.Titre = "Live", .Dossier = "Live", .MasterVolumeDb = -6, .Boutons = New List(Of ButtonData) From {
             New ButtonData With {.Index = 2, .Nom = "b.wav", .CheminRelatif = Path.Combine("Sounds", "Live", "b.wav"), .VolumeDb = -12, .IsRepeatEnabled = True}}}
         File.WriteAllText(Path.Combine(Root, "Presets", "Live.json"), JsonConvert.SerializeObject(live))
+        MasterFader(form).Value = -6
         Dim before = Directory.GetFiles(Path.Combine(Root, "Presets")).ToDictionary(Function(f) f, Function(f) File.ReadAllBytes(f))
 
         Answering(Sub() CallPrivate(form, "BtnLoad_Click", Nothing, EventArgs.Empty),
@@ -170,6 +174,7 @@ Public Class JobTests
         Assert.True(panel(1).IsRepeatEnabled AndAlso CType(panel(1).Button, PadButton).IsRepeatEnabled)
         Assert.Equal(-12, Field(Of List(Of MixerFader))(form, "mixerTrackBars")(1).Value)
         Assert.Equal(-6, MasterFader(form).Value)
+        Assert.Equal(-18, panel(1).EffectiveVolume)
         Assert.Contains("[Live]", form.Text)
     End Sub
 

@@ -225,14 +225,14 @@ Public Class JingleButtonViewModel
     End Sub
 
     ''' <summary>
-    ''' This clears settings and state but keeps Number and the UI control references. Setting
-    ''' IsPlaying to False here also stops the button's playing display.
+    ''' This clears settings and state but keeps Number, the panel's MasterVolumeDb and the UI
+    ''' control references. Setting IsPlaying to False here also stops the button's playing
+    ''' display.
     ''' </summary>
     Public Sub Reset()
         SoundPath = ""
         SoundName = ""
         VolumeDb = 0
-        MasterVolumeDb = 0
         AutoChain = False
         IsLooping = False
         IsPlaying = False
