@@ -1,5 +1,7 @@
 Imports JingleMachine.Controls
 Imports JingleMachine.Models
+Imports JingleMachine.Services
+Imports NAudio.Wave
 Imports Newtonsoft.Json
 
 ''' <summary>One test for each job of the program, through the handlers that the window runs.</summary>
@@ -52,12 +54,18 @@ Public Class JobTests
         Dim meter = Field(Of List(Of VUMeter))(form, "mixerVuMeters")(0)
         Dim master = Field(Of VUMeter)(form, "masterVuMeter")
         Dim badges = Field(Of Dictionary(Of Integer, ActiveTrackBadge))(form, "activeBadges")
+        Dim audio = Field(Of AudioService)(form, "audioPlayer")
+        Dim players = Field(Of Dictionary(Of Integer, IWavePlayer))(audio, "audioPlayers")
         Dim meterPeak, masterPeak As Single
 
         pad.Button.PerformClick()
 
         Assert.True(pad.IsPlaying AndAlso pad.Button.IsPlaying)
         Assert.True(badges.ContainsKey(1))
+        ' Played again while it plays, the pad starts over: the earlier fade ends only its own playback.
+        audio.PlaySound(pad)
+        Pump(700)
+        Assert.True(pad.IsPlaying)
         Assert.True(WaitFor(Function()
                                 meterPeak = Math.Max(meterPeak, meter.Level)
                                 masterPeak = Math.Max(masterPeak, master.Level)
@@ -67,6 +75,12 @@ Public Class JobTests
         Assert.False(pad.Button.IsPlaying)
         Assert.Empty(badges)
         Assert.Equal(0, meter.Level)
+        ' Closing the window stops a pad that still plays.
+        pad.Button.PerformClick()
+        Dim player = players(1)
+        form.Close()
+        Threading.Thread.Sleep(200)
+        Assert.Equal(PlaybackState.Stopped, player.PlaybackState)
     End Sub
 
     <Fact>

@@ -135,6 +135,14 @@ Public Class AudioService
                                                        stoppingFlags.Remove(buttonNum)
                                                    End If
 
+                                                   ' A newer playback has taken this button over: only
+                                                   ' this playback's player and reader go.
+                                                   If audioPlayers.ContainsKey(buttonNum) AndAlso audioPlayers(buttonNum) IsNot player Then
+                                                       player.Dispose()
+                                                       reader.Dispose()
+                                                       Return
+                                                   End If
+
                                                    ' Repeat happens only after a natural end with no
                                                    ' error. The same reader and player are rewound and
                                                    ' replayed, and cleanup is skipped.
@@ -166,9 +174,15 @@ Public Class AudioService
                                                End Sub
 
             ' The dictionaries are filled only after Play succeeds. If Init or Play throws,
-            ' nothing is registered.
-            player.Init(meteringProvider)
-            player.Play()
+            ' nothing is registered and the player and reader are disposed.
+            Try
+                player.Init(meteringProvider)
+                player.Play()
+            Catch
+                player.Dispose()
+                reader.Dispose()
+                Throw
+            End Try
 
             audioPlayers(jingleButton.Number) = player
             audioReaders(jingleButton.Number) = reader
@@ -196,6 +210,7 @@ Public Class AudioService
 
                 If audioReaders.ContainsKey(buttonNumber) AndAlso activeViewModels.ContainsKey(buttonNumber) Then
                     Dim reader = audioReaders(buttonNumber)
+                    Dim player = audioPlayers(buttonNumber)
                     Dim viewModel = activeViewModels(buttonNumber)
                     ' Each step scales from this captured value, so the fade does not compound.
                     Dim originalVolume = reader.Volume
@@ -208,13 +223,12 @@ Public Class AudioService
                                                       Dim fadeProgress As Single = CSng(currentStep) / steps
 
                                                       ' The fade ends early if the reader was already
-                                                      ' removed by cleanup.
+                                                      ' removed by cleanup. It stops the player it faded,
+                                                      ' even if the button has started a newer one.
                                                       If currentStep >= steps OrElse Not audioReaders.ContainsKey(buttonNumber) Then
                                                           fadeOutTimer.Stop()
                                                           fadeOutTimer.Dispose()
-                                                          If audioPlayers.ContainsKey(buttonNumber) Then
-                                                              audioPlayers(buttonNumber).Stop()
-                                                          End If
+                                                          player.Stop()
                                                       Else
                                                           ' The quadratic curve drops quickly at first. At
                                                           ' step 5, progress is 0.2 and the factor is 0.64. At
@@ -362,9 +376,15 @@ Public Class AudioService
 
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' StopAll only starts fades. After the clears below, each fade timer finds no reader and
-        ' ends on its next tick.
+        ' StopAll only starts fades, so every player and reader is disposed here too. After the
+        ' clears below, each fade timer finds no reader and ends on its next tick.
         StopAll()
+        For Each player In audioPlayers.Values
+            player.Dispose()
+        Next
+        For Each reader In audioReaders.Values
+            reader.Dispose()
+        Next
         For Each timer In levelTimers.Values
             timer.Stop()
             timer.Dispose()
