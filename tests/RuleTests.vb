@@ -124,6 +124,7 @@ Public Class RuleTests
         Assert.True(panel.Boutons(2).HasSound)
         File.WriteAllText(json, "null")
         Assert.False(panel.LoadFromFile(json))
+        Assert.True(panel.Boutons(2).HasSound)
     End Sub
 
     <Fact>

@@ -85,9 +85,8 @@ Public Class PanelViewModel
         Try
             ' Créer le dossier parent s'il n'existe pas
             Dim parentDir As String = Path.GetDirectoryName(filePath)
-            ' A bare file name gives an empty parent directory. CreateDirectory then throws and
-            ' the save returns False.
-            If Not Directory.Exists(parentDir) Then
+            ' A bare file name gives an empty parent directory: the file goes to the current one.
+            If parentDir <> "" AndAlso Not Directory.Exists(parentDir) Then
                 Directory.CreateDirectory(parentDir)
             End If
 
@@ -139,9 +138,10 @@ Public Class PanelViewModel
     Public Function LoadFromFile(ByVal filePath As String) As Boolean
         Try
             Dim json = File.ReadAllText(filePath)
-            ' A file containing "null", or one without Boutons, leads to a NullReferenceException
-            ' that is caught below and returns False.
             Dim data = JsonConvert.DeserializeObject(Of PanelData)(json)
+            ' An empty file, one containing "null" or one without Boutons returns False before
+            ' any pad is reset.
+            If data?.Boutons Is Nothing Then Return False
 
             ' Remettre tous les boutons à zéro une fois le fichier lu et analysé: un fichier
             ' illisible laisse les boutons tels quels
