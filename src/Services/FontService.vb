@@ -36,12 +36,12 @@ Namespace Services
                         fontStream.Read(fontBytes, 0, fontBytes.Length)
 
                         ' AddMemoryFont takes an unmanaged pointer, so the resource bytes are
-                        ' first copied into CoTaskMem memory.
+                        ' first copied into CoTaskMem memory. The collection reads the font from
+                        ' that memory whenever the family is used, so it is never freed.
                         Dim pointer As IntPtr = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(fontBytes.Length)
                         System.Runtime.InteropServices.Marshal.Copy(fontBytes, 0, pointer, fontBytes.Length)
 
                         privateFontCollection.AddMemoryFont(pointer, fontBytes.Length)
-                        System.Runtime.InteropServices.Marshal.FreeCoTaskMem(pointer)
 
                         ' The last family in the collection is taken as the font just added, so
                         ' each resource is expected to add a single family.
