@@ -1124,6 +1124,8 @@ Public Class MainForm
                         ' A non-null Tag means the "no sound" placeholder is showing. It is
                         ' removed when the first badge is added.
                         activeBadgesPanel.Controls.Remove(CType(activeBadgesPanel.Tag, Label))
+                        CType(activeBadgesPanel.Tag, Label).Font.Dispose()
+                        CType(activeBadgesPanel.Tag, Label).Dispose()
                         activeBadgesPanel.Tag = Nothing
                     End If
 
@@ -1142,6 +1144,7 @@ Public Class MainForm
                 ' Suppression du badge si le son est terminé
                 If activeBadges.ContainsKey(viewModel.Number) Then
                     activeBadgesPanel.Controls.Remove(activeBadges(viewModel.Number))
+                    activeBadges(viewModel.Number).Dispose()
                     activeBadges.Remove(viewModel.Number)
                 End If
             End If

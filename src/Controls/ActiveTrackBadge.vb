@@ -110,6 +110,18 @@ Namespace Controls
             Return $"{CInt(Math.Floor(ts.TotalMinutes)):D2}:{ts.Seconds:D2}"
         End Function
 
+        ''' <summary>
+        ''' A label does not dispose the font given to it, so the badge disposes its three fonts.
+        ''' </summary>
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            MyBase.Dispose(disposing)
+            If disposing Then
+                lblPadNumber.Font.Dispose()
+                lblTitle.Font.Dispose()
+                lblTimer.Font.Dispose()
+            End If
+        End Sub
+
         Public ReadOnly Property PadNumber As Integer
             Get
                 Return _padNumber

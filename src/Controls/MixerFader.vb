@@ -132,11 +132,13 @@ Namespace Controls
                 Using handlePen = New Pen(HANDLE_BORDER, 1)
                     g.DrawPath(handlePen, path)
                 End Using
+                path.Dispose()
 
                 Dim gripRect = New Rectangle(handleRect.X + 2, handleRect.Y + 2, handleRect.Width - 4, handleRect.Height \ 3)
                 Using gripGrad = New LinearGradientBrush(gripRect, Color.FromArgb(100, HANDLE_HIGHLIGHT), Color.FromArgb(0, HANDLE_HIGHLIGHT), LinearGradientMode.Vertical)
                     Dim gripPath = GetRoundedRect(gripRect, 2)
                     g.FillPath(gripGrad, gripPath)
+                    gripPath.Dispose()
                 End Using
 
                 Using linePen = New Pen(Color.FromArgb(80, 255, 255, 255), 1)

@@ -160,6 +160,7 @@ Namespace Controls
                     End If
 
                     g.DrawString(Me.Text, Me.Font, textBrush, textRect, sf)
+                    sf.Dispose()
                 End Using
             End Using
         End Sub

@@ -127,6 +127,7 @@ Public Class PadButton
 
                 Using titleFont As New Font("Segoe UI Semibold", 10, FontStyle.Regular)
                     g.DrawString(TitleText, titleFont, textBrush, titleRect, titleFormat)
+                    titleFormat.Dispose()
 
                     ' Indicateurs et flèches
                     If HasSound Then
@@ -210,6 +211,7 @@ Public Class PadButton
                                 g.DrawString(TimeText, timeFont, timeBrush, timeRect, timeFormat)
                             End Using
                         End Using
+                        timeFormat.Dispose()
                     End If
                 End Using
             End Using
