@@ -144,7 +144,8 @@ Namespace Controls
                     Dim xPos = 10 - scrollPosition
 
                     ' Dessiner le texte plusieurs fois pour effet de scroller infini
-                    For i = 0 To 2
+                    ' Enough copies to cover the whole width, however short the text.
+                    For i = 0 To 2 + Width \ (textWidth + TEXT_PADDING)
                         ' Copies are spaced by the same distance used for the wrap in
                         ' ScrollTimer_Tick.
                         Dim currentX = xPos + (i * (textWidth + TEXT_PADDING))
@@ -195,7 +196,7 @@ Namespace Controls
         ''' </summary>
         Public Sub ShowTrack(trackName As String)
             ' Uppercased with a play mark. A one-item list uses this same form.
-            DisplayText = $"▶ {trackName.ToUpper()}"
+            DisplayText = $"▶ {trackName?.ToUpper()}"
         End Sub
 
         ''' <summary>
