@@ -1038,7 +1038,7 @@ Public Class MainForm
 
     Private Sub UpdateMixerHeader()
         If lblMixer IsNot Nothing AndAlso presets IsNot Nothing Then
-            lblMixer.Text = $"TABLE DE MIXAGE - VOLUMES INDIVIDUELS - PRESET : {presets.CurrentPresetName.ToUpper()}"
+            lblMixer.Text = $"{localizer.Translate("LBL_MIXER")} - PRESET : {presets.CurrentPresetName.ToUpper()}"
         End If
     End Sub
 
@@ -1304,7 +1304,7 @@ Public Class MainForm
         Dim btnLoad = CType(topPanel.Controls.Find("btnLoad", True).FirstOrDefault(), Control)
         If btnLoad IsNot Nothing Then btnLoad.Text = localizer.Translate("BTN_LOAD")
 
-        If lblMixer IsNot Nothing Then lblMixer.Text = localizer.Translate("LBL_MIXER")
+        UpdateMixerHeader()
 
         Dim lblNoSound = CType(activeBadgesPanel.Controls.Find("lblNoSound", True).FirstOrDefault(), Control)
         If lblNoSound IsNot Nothing Then
