@@ -314,13 +314,12 @@ Public Class MainForm
 
             ' Affecter un raccourci clavier (1..9, 0) pour chaque bloc de 10 pads
             ' Format: index 0-9 -> Pad 1-10, 10-19 -> Alt+, 20-29 -> Ctrl+, 30-39 -> Shift+, 40-49 -> Ctrl+Alt+
-            Dim idx As Integer = buttonNumber - 1
             ' D1 to D9 map to digits 1 to 9, and the tenth pad of each bank uses 0. For example,
-            ' pad 23 gives idx 22, digit 3 and bank 2, so its label is "Ctrl+3". ProcessCmdKey
+            ' pad 23 gives index 22, digit 3 and bank 2, so its label is "Ctrl+3". ProcessCmdKey
             ' maps Ctrl+3 back to index 22.
-            Dim digit As Integer = idx Mod 10 + 1 ' 1..10
+            Dim digit As Integer = index Mod 10 + 1 ' 1..10
             Dim keySuffix As String = If(digit = 10, "0", digit.ToString())
-            Select Case idx \ 10
+            Select Case index \ 10
                 Case 0
                     padBtn.KeyboardShortcut = keySuffix
                 Case 1
@@ -399,9 +398,7 @@ Public Class MainForm
 
         ' Define track bar dimensions
         Dim trackHeight As Integer = 160
-        Dim vuHeight As Integer = 160 ' Doit correspondre au VuMeterHigh
         Dim bottomNumHeight As Integer = 16 ' Must match bottomNumHeight
-        Dim trackTotalHeight As Integer = numH + trackHeight + bottomNumHeight + 20
 
         For i As Integer = 0 To BUTTON_COUNT - 1
             ' ==================== XP-STYLE COMPONENTS ====================
@@ -472,7 +469,6 @@ Public Class MainForm
                                                ' Mise à jour de la valeur dans le modèle
                                                If index < panelModel.Boutons.Count Then
                                                    Dim vm = panelModel.Boutons(index)
-                                                   Dim oldVolume = vm.VolumeDb
                                                    Dim newVolume = fader.Value
                                                    vm.VolumeDb = newVolume
 
@@ -1112,8 +1108,6 @@ Public Class MainForm
     End Sub
 
     Private Sub UpdateLCDDisplay()
-        Dim activePads As New List(Of String)
-
         For Each viewModel In panelModel.Boutons
             If viewModel.IsPlaying Then
 
@@ -1298,15 +1292,15 @@ Public Class MainForm
     End Sub
 
     Private Sub ApplyTranslations()
-        Dim btnSave = CType(topPanel.Controls.Find("btnSave", True).FirstOrDefault(), Control)
+        Dim btnSave = topPanel.Controls.Find("btnSave", True).FirstOrDefault()
         If btnSave IsNot Nothing Then btnSave.Text = localizer.Translate("BTN_SAVE")
 
-        Dim btnLoad = CType(topPanel.Controls.Find("btnLoad", True).FirstOrDefault(), Control)
+        Dim btnLoad = topPanel.Controls.Find("btnLoad", True).FirstOrDefault()
         If btnLoad IsNot Nothing Then btnLoad.Text = localizer.Translate("BTN_LOAD")
 
         UpdateMixerHeader()
 
-        Dim lblNoSound = CType(activeBadgesPanel.Controls.Find("lblNoSound", True).FirstOrDefault(), Control)
+        Dim lblNoSound = activeBadgesPanel.Controls.Find("lblNoSound", True).FirstOrDefault()
         If lblNoSound IsNot Nothing Then
             lblNoSound.Text = localizer.Translate("LBL_NO_SOUND") & vbCrLf & "Jingle Machine v1.5.0"
         End If

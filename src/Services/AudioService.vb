@@ -168,7 +168,6 @@ Public Class AudioService
                                                    jingleButton.IsPlaying = False
                                                    RaiseEvent LevelChanged(buttonNum, 0)
 
-                                                   Dim nextButton = jingleButton.AutoChain
                                                    CleanupPlayer(jingleButton.Number)
 
                                                End Sub
@@ -211,7 +210,6 @@ Public Class AudioService
                 If audioReaders.ContainsKey(buttonNumber) AndAlso activeViewModels.ContainsKey(buttonNumber) Then
                     Dim reader = audioReaders(buttonNumber)
                     Dim player = audioPlayers(buttonNumber)
-                    Dim viewModel = activeViewModels(buttonNumber)
                     ' Each step scales from this captured value, so the fade does not compound.
                     Dim originalVolume = reader.Volume
                     Dim steps As Integer = 25

@@ -90,7 +90,7 @@ Public Class FileService
             ' Unlike cleanup, this includes subfolders. The result is in MiB, so 5,242,880 bytes
             ' gives 5.0.
             Dim files = Directory.GetFiles(soundsDirectory, "*.*", SearchOption.AllDirectories)
-            Return files.Sum(New Func(Of String, Long)(Function(f As String) New FileInfo(f).Length)) / (1024.0 * 1024.0)
+            Return files.Sum(Function(f) New FileInfo(f).Length) / (1024.0 * 1024.0)
         Catch ex As Exception
             Return 0
         End Try
