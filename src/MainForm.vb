@@ -390,7 +390,7 @@ Public Class MainForm
 
         ' Sibling labels layout
         Dim controlWidth As Integer = 55
-        Dim titleH As Integer = 35
+        Dim faderW As Integer = 35
         Dim vuW As Integer = 10
         Dim numH As Integer = 12
         Dim gap As Integer = 2
@@ -398,7 +398,7 @@ Public Class MainForm
 
         ' Define track bar dimensions
         Dim trackHeight As Integer = 160
-        Dim bottomNumHeight As Integer = 16 ' Must match bottomNumHeight
+        Dim bottomNumHeight As Integer = 16
 
         For i As Integer = 0 To BUTTON_COUNT - 1
             ' ==================== XP-STYLE COMPONENTS ====================
@@ -406,7 +406,7 @@ Public Class MainForm
             Dim numTop As New Label() With {
                 .Text = (i + 1).ToString(),
                 .Location = New Point(startX + i * controlWidth, startY),
-                .Size = New Size(titleH + vuW + gap, numH),
+                .Size = New Size(faderW + vuW + gap, numH),
                 .ForeColor = Color.Gray,
                 .Font = New Font("Segoe UI", 7, FontStyle.Regular),
                 .TextAlign = ContentAlignment.MiddleCenter
@@ -417,7 +417,7 @@ Public Class MainForm
             ' Titre track (MIDDLE)
             Dim titleLabel As New Label With {
                 .Location = New Point(startX + i * controlWidth, startY + numH + 2),
-                .Size = New Size(titleH + vuW + gap, titleAreaH),
+                .Size = New Size(faderW + vuW + gap, titleAreaH),
                 .ForeColor = ABLETON_TEXT,
                 .Font = New Font("Segoe UI", 7, FontStyle.Regular),
                 .TextAlign = ContentAlignment.MiddleCenter,
@@ -431,7 +431,7 @@ Public Class MainForm
             ' ==================== ABLETON-STYLE ====================
             Dim fader As New MixerFader() With {
             .Location = New Point(startX + i * controlWidth, startY + numH + titleAreaH + 10),
-                .Size = New Size(titleH, trackHeight),
+                .Size = New Size(faderW, trackHeight),
                 .Minimum = -60, ' Allow MUTE
                 .Maximum = 12,   ' Increased headroom for +12dB
                 .Value = 0,
@@ -450,7 +450,7 @@ Public Class MainForm
             Dim num As New Label() With {
                 .Text = (i + 1).ToString(),
                 .Location = New Point(startX + i * controlWidth, fader.Bottom + 5),
-                .Size = New Size(titleH + vuW + gap, 16),
+                .Size = New Size(faderW + vuW + gap, bottomNumHeight),
                 .ForeColor = ABLETON_TEXT,
                 .Font = New Font("Segoe UI", 7, FontStyle.Regular),
                 .TextAlign = ContentAlignment.MiddleCenter,
@@ -963,14 +963,13 @@ Public Class MainForm
             Dim startX As Integer = 20
             Dim startY As Integer = 10
             Dim titleNumHeight As Integer = 12
-            Dim title3Height As Integer = 16
-            Dim faderHeight As Integer = 16
+            Dim titleHeight As Integer = 16
             Dim numHeight As Integer = 16
             ' Row pitch is 12 + 16 + trackHeight + 16 + 20, so an 80 px fader puts the second row
             ' 144 px below the first.
-            Dim rowTotalHeight As Integer = titleNumHeight + title3Height + trackHeight + faderHeight + 20
+            Dim rowTotalHeight As Integer = titleNumHeight + titleHeight + trackHeight + numHeight + 20
 
-            For i As Integer = 0 To 49
+            For i As Integer = 0 To BUTTON_COUNT - 1
                 If i < mixerTrackBars.Count Then
                     Dim fader = mixerTrackBars(i)
                     Dim meter = mixerVuMeters(i)
@@ -992,13 +991,13 @@ Public Class MainForm
                         lblTitle.Left = x
                         lblTitle.Width = buttonSpacing - 4
                         lblTitle.Top = y + titleNumHeight + 2
-                        lblTitle.Size = New Size(buttonSpacing - 4, title3Height)
+                        lblTitle.Size = New Size(buttonSpacing - 4, titleHeight)
                     End If
 
                     ' Le trackbar et vumeter
                     fader.Left = x
                     fader.Height = trackHeight
-                    fader.Top = y + titleNumHeight + title3Height + 10
+                    fader.Top = y + titleNumHeight + titleHeight + 10
                     meter.Left = fader.Right + 2
                     meter.Height = trackHeight
                     meter.Top = fader.Top
@@ -1015,7 +1014,7 @@ Public Class MainForm
         Try
             ' With an empty Boutons the upper bound is -1 and the loop does not run. Sound names
             ' are cut to 12 characters.
-            For i As Integer = 0 To Math.Min(49, panelModel.Boutons.Count - 1)
+            For i As Integer = 0 To Math.Min(BUTTON_COUNT - 1, panelModel.Boutons.Count - 1)
                 If i < mixerTitleLabels.Count Then
                     Dim titleLabel = mixerTitleLabels(i)
                     Dim vm = panelModel.Boutons(i)
@@ -1253,20 +1252,20 @@ Public Class MainForm
         End Select
 
         If digit >= 0 Then
-            Dim bankIndex As Integer = -1
+            Dim padIndex As Integer = -1
             ' Only these exact modifier sets select a bank. Other combinations, such as
-            ' Ctrl+Shift, leave bankIndex at -1 and the key passes on. The mapping must match the
+            ' Ctrl+Shift, leave padIndex at -1 and the key passes on. The mapping must match the
             ' KeyboardShortcut labels set in CreateJingleButtons.
             Select Case modifiers
-                Case Keys.None : bankIndex = digit ' 0..9  -> Pads 1..10
-                Case Keys.Alt : bankIndex = 10 + digit ' 10..19 -> Pads 11..20
-                Case Keys.Control : bankIndex = 20 + digit ' 20..29 -> Pads 21..30
-                Case Keys.Shift : bankIndex = 30 + digit ' 30..39 -> Pads 31..40
-                Case Keys.Control Or Keys.Alt : bankIndex = 40 + digit ' 40..49 -> Pads 41..50
+                Case Keys.None : padIndex = digit ' 0..9  -> Pads 1..10
+                Case Keys.Alt : padIndex = 10 + digit ' 10..19 -> Pads 11..20
+                Case Keys.Control : padIndex = 20 + digit ' 20..29 -> Pads 21..30
+                Case Keys.Shift : padIndex = 30 + digit ' 30..39 -> Pads 31..40
+                Case Keys.Control Or Keys.Alt : padIndex = 40 + digit ' 40..49 -> Pads 41..50
             End Select
 
-            If bankIndex >= 0 AndAlso bankIndex < panelModel.Boutons.Count Then
-                Dim vm = panelModel.Boutons(bankIndex)
+            If padIndex >= 0 AndAlso padIndex < panelModel.Boutons.Count Then
+                Dim vm = panelModel.Boutons(padIndex)
                 If vm.HasSound Then
                     If vm.IsPlaying Then
                         audioPlayer.StopSound(vm.Number)
