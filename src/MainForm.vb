@@ -619,7 +619,7 @@ Public Class MainForm
         Catch ex As Exception
             MessageBox.Show($"Erreur de lecture: {ex.Message}", "Erreur", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
-            ' STABILITÉ: On ne supprime le timer que si le son est bien fini
+            ' On ne supprime le timer que si le son est bien fini
             If Not viewModel.IsPlaying AndAlso padTimers.ContainsKey(viewModel.Number) Then
                 StopPadTimer(viewModel.Number)
             End If
@@ -762,7 +762,7 @@ Public Class MainForm
             openDialog.InitialDirectory = IO.Path.Combine(Application.StartupPath, "Presets")
 
             If openDialog.ShowDialog() = DialogResult.OK Then
-                ' STABILITÉ: Arrête tous les sons avant de charger le nouveau Preset
+                ' Arrête tous les sons avant de charger le nouveau Preset
                 audioPlayer.StopAll()
 
                 _isLoading = True
@@ -858,7 +858,7 @@ Public Class MainForm
         Try
             Dim autoSavePath = IO.Path.Combine(Application.StartupPath, "Presets", AUTOSAVE_FILE)
             If IO.File.Exists(autoSavePath) Then
-                ' STABILITÉ: Arrête tous les sons avant de charger le nouveau Preset
+                ' Arrête tous les sons avant de charger le nouveau Preset
                 audioPlayer.StopAll()
                 ' Suppresses AutoSave while loading. Setting fader values and model properties
                 ' below raises ValueChanged and PropertyChanged, which would otherwise write the
