@@ -887,6 +887,12 @@ Public Class MainForm
 
     Private Sub AudioService_LevelChanged(buttonNumber As Integer, level As Single)
         Try
+            ' Levels come from the playback thread: the meter is set on the UI thread, and the
+            ' playback thread does not wait for it.
+            If Me.InvokeRequired Then
+                Me.BeginInvoke(New Action(Sub() AudioService_LevelChanged(buttonNumber, level)))
+                Return
+            End If
 
             ' Update per-track VU meter
             If buttonNumber > 0 AndAlso buttonNumber <= mixerVuMeters.Count Then

@@ -57,6 +57,8 @@ Public Class JobTests
         Dim audio = Field(Of AudioService)(form, "audioPlayer")
         Dim players = Field(Of Dictionary(Of Integer, IWavePlayer))(audio, "audioPlayers")
         Dim meterPeak, masterPeak As Single
+        Dim offThread = False
+        AddHandler meter.Invalidated, Sub() offThread = offThread OrElse meter.InvokeRequired
 
         pad.Button.PerformClick()
 
@@ -72,6 +74,8 @@ Public Class JobTests
                                 Return Not pad.IsPlaying
                             End Function))
         Assert.True(meterPeak > 0.1 AndAlso masterPeak > 0.1)
+        ' The playback thread hands the levels to the window's thread.
+        Assert.False(offThread)
         Assert.False(pad.Button.IsPlaying)
         Assert.Empty(badges)
         Assert.Equal(0, meter.Level)
